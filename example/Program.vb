@@ -2,7 +2,7 @@ Module Program
     Sub Main()
         Dim ds As New OrdenPagoChequesDataSet()
         Dim orden As Guid = Guid.NewGuid()
-        Dim primero As OrdenPagoChequesDataSet.OrdenPagoChequesRow = ds.OrdenPagoCheques.AddOrdenPagoChequesRow(
+        ds.OrdenPagoCheques.AddOrdenPagoChequesRow(
             Guid.NewGuid(), orden, Guid.NewGuid(), 1, Date.Now, Guid.NewGuid(), Date.Now, Guid.NewGuid(), 1)
 
         Dim segundo As OrdenPagoChequesDataSet.OrdenPagoChequesRow = ds.OrdenPagoCheques.NewOrdenPagoChequesRow()
